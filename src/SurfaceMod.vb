@@ -39,8 +39,7 @@ Module SurfaceMod
 
         Try
             Dim iCnt As Integer = 0
-            ' dicPt is module-level, so running initProc again without clearing it makes Add throw
-            ' on key 0.
+            dicPt.Clear()
             For Each item As Array In pt
                 dicPt.Add(iCnt, item)
                 Console.WriteLine(dicPt(iCnt).GetValue(0).ToString)
@@ -101,6 +100,7 @@ Module SurfaceMod
         Dim str As String = "This program connects to the Rhino and modifies the surface as per optimization programs requirement." _
             + "Make sure that the required surface file is open in the rhino." + vbCrLf
         Console.Write(str)
+        On Error Resume Next
         objR = CreateObject("Rhino5x64.Interface")
         If Err.Number <> 0 Then
             Console.Write("Error in Connecting to Rhinocerous")
@@ -113,7 +113,6 @@ Module SurfaceMod
         ' 10 times, 500 ms apart (about 5 s). On Error Resume Next makes a failure set Err instead
         ' of throwing.
         For itry As Integer = 0 To 9
-            On Error Resume Next
 
             rs = objR.GetScriptObject
             If Err.Number <> 0 Then
@@ -137,13 +136,21 @@ Module SurfaceMod
         End If
 
 
+        initProc()
         shfGen()
 
     End Sub
 
     Public Function movePts(_dic As Dictionary(Of Integer, System.Array), vect As Array) As Object
 
-        Dim _dicNew As Dictionary(Of Integer, Array) = Nothing
+        Dim _dicNew As New Dictionary(Of Integer, Array)
+        For Each kv As KeyValuePair(Of Integer, System.Array) In _dic
+            Dim ar(kv.Value.Length - 1) As Double
+            For i As Integer = 0 To ar.Length - 1
+                ar(i) = kv.Value.GetValue(i) + vect.GetValue(i)
+            Next
+            _dicNew.Add(kv.Key, ar)
+        Next
         Return _dicNew
 
     End Function
