@@ -158,18 +158,17 @@ Module SurfaceMod
 
     Public Function readFile() As Object
         Dim lstmain As New List(Of String)
-
-        Using strFile As New System.IO.StreamReader("tst.txt")
-            Dim lstr As String = strFile.ReadLine()
-            Do Until lstr Is Nothing
-                lstmain.Add(lstr)
-                lstr = strFile.ReadLine()
-            Loop
-        End Using
-
-
         Dim di As New Dictionary(Of Integer, System.Array)
         Try
+            Using strFile As New System.IO.StreamReader("tst.txt")
+                Dim lstr As String = strFile.ReadLine()
+                Do Until lstr Is Nothing
+                    lstmain.Add(lstr)
+                    lstr = strFile.ReadLine()
+                Loop
+            End Using
+
+
             ' Each line is "key,x,y,z"; "3,10.5,0,2" stores di(3) = {10.5,0,2}. A duplicate key or
             ' fewer than four fields throws, keeping earlier entries.
             For Each it As String In lstmain
