@@ -7,9 +7,7 @@ Module SurfaceMod
     Public Sub initProc()
 
 
-        Dim ptVector(3) As Double
-        ptVector(0) = 5000 : ptVector(1) = 0 : ptVector(2) = 0
-        Dim sf As Object, str As Object, pt As Object, ob As Object, pc As Object
+        Dim pt As Object, ob As Object, pc As Object
         Try
 
 
@@ -50,7 +48,7 @@ Module SurfaceMod
             Console.WriteLine(ex.ToString)
         End Try
         Try
-            Dim ival(8) As Integer, inc As Integer = 18
+            Dim inc As Integer = 18
             Dim ptAdd(2) As Double
 
             ptAdd(2) = 0
