@@ -85,10 +85,9 @@ Module SurfaceMod
             Dim kts As Object = rs.SurfaceKnots(obsrf.ToString), deg As Object
             Dim nb As Object
             deg = rs.SurfaceDegree(obsrf.ToString)
-            Dim cnt As Integer = 0, cntB As Integer = 1
             ' Reuses the original point count, knot vectors (kts(0), kts(1)) and degree, so pts
             ' must keep the same count and order.
-            nb = rs.AddNurbsSurface(pc, pts, kts(cnt), kts(cntB), deg)
+            nb = rs.AddNurbsSurface(pc, pts, kts(0), kts(1), deg)
 
             If Not IsNothing(nb) Then rs.SelectObject(nb.ToString)
 
